@@ -55,7 +55,7 @@ Public Class FrmRemoveMacro
             ' Builds the external-link prefix for the source, e.g. "C:\du an\a.xls" gives "C:\du
             ' an\[a.xls]". It is later removed from formulas in the copy so they point at the
             ' copy's own sheets of the same name.
-            Dim Folder1 As String = File1.Substring(0, File1.LastIndexOf("\")) + "\" + "[" + File1.Substring(File1.LastIndexOf("\") + 1) + "]"
+            Dim Folder1 As String = File1.Substring(0, File1.LastIndexOf(IO.Path.DirectorySeparatorChar)) + IO.Path.DirectorySeparatorChar + "[" + File1.Substring(File1.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1) + "]"
             If System.IO.File.Exists(File1) = False Then
                 MsgBox("Têp: " + File1 + vbCrLf + "Không tồn tại, vui lòng chọn lại tệp excel khác", vbInformation, "Thông báo")
                 TxtFilename.Focus()
@@ -77,7 +77,7 @@ Public Class FrmRemoveMacro
             MyWKB.WorkbookSet.Add(MyAddVND.MyAddVNDSingleton)
             LblStatus.Text = "Opening1.."
             LblStatus.Refresh()
-            MyWKB1 = Factory.GetWorkbook()
+            MyWKB1 = Factory.GetWorkbook(MyCultureInfo)
             MyWKB1.WorkbookSet.GetLock()
             MyWKB1.WorkbookSet.Add(MyAddVND.MyAddVNDSingleton)
             ' A new workbook starts with one sheet. It is renamed so it cannot clash with a copied
