@@ -155,10 +155,10 @@ Public Class IWorkbook
 
     Public Sub SaveAs(fileName As String, format As FileFormat)
         Dim book As HSSFWorkbook = ToNpoi(True)
-        Dim active As Integer = Worksheets.List.IndexOf(Me.Active)
-        If active >= 0 Then
-            book.SetActiveSheet(active)
-            book.SetSelectedTab(active)
+        Dim selected As Integer = Worksheets.List.IndexOf(Active)
+        If selected >= 0 Then
+            book.SetActiveSheet(selected)
+            book.SetSelectedTab(selected)
         End If
         Using stream As New FileStream(fileName, FileMode.Create)
             book.Write(stream)
@@ -230,13 +230,30 @@ Public Class IWorkbookSet
     End Function
 End Class
 
-Public Class IWorksheets
-    Implements IEnumerable(Of IWorksheet)
-    Private ReadOnly Book As IWorkbook
-    Friend ReadOnly List As New List(Of IWorksheet)
+' What a workbook holds in order; For Each walks it.
+Public MustInherit Class WorkbookList(Of T)
+    Implements IEnumerable(Of T)
+    Friend ReadOnly Book As IWorkbook
+    Friend ReadOnly List As New List(Of T)
 
     Friend Sub New(book As IWorkbook)
         Me.Book = book
+    End Sub
+
+    Public Function GetEnumerator() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
+        Return List.GetEnumerator()
+    End Function
+
+    Private Function GetEnumerator1() As Collections.IEnumerator Implements Collections.IEnumerable.GetEnumerator
+        Return GetEnumerator()
+    End Function
+End Class
+
+Public Class IWorksheets
+    Inherits WorkbookList(Of IWorksheet)
+
+    Friend Sub New(book As IWorkbook)
+        MyBase.New(book)
     End Sub
 
     Default Public ReadOnly Property Item(index As Integer) As IWorksheet
@@ -265,14 +282,6 @@ Public Class IWorksheets
         List.Add(sheet)
         Book.Changed()
         Return sheet
-    End Function
-
-    Public Function GetEnumerator() As IEnumerator(Of IWorksheet) Implements IEnumerable(Of IWorksheet).GetEnumerator
-        Return List.GetEnumerator()
-    End Function
-
-    Private Function GetEnumerator1() As Collections.IEnumerator Implements Collections.IEnumerable.GetEnumerator
-        Return GetEnumerator()
     End Function
 End Class
 
@@ -431,7 +440,13 @@ Public Class IRange
         Get
             If Cell Is Nothing Then Return ""
             If Cell.Formula Is Nothing Then Return Sheet.Book.Show(Cell.Value)
-            Return Sheet.Book.Show(Sheet.Book.Calculate(Sheet, Row1, Column1))
+            Try
+                Return Sheet.Book.Show(Sheet.Book.Calculate(Sheet, Row1, Column1))
+            Catch ex As NotImplementedException
+                ' It calls a function that neither NPOI nor the set has, such as a macro's: the
+                ' value it had when the file was saved.
+                Return Sheet.Book.Show(Cell.Value)
+            End Try
         End Get
     End Property
 
@@ -464,12 +479,10 @@ Public Class IRange
 End Class
 
 Public Class INames
-    Implements IEnumerable(Of IName)
-    Private ReadOnly Book As IWorkbook
-    Friend ReadOnly List As New List(Of IName)
+    Inherits WorkbookList(Of IName)
 
     Friend Sub New(book As IWorkbook)
-        Me.Book = book
+        MyBase.New(book)
     End Sub
 
     ' NPOI checks the name and parses the formula against the workbook's sheets and names; it
@@ -482,14 +495,6 @@ Public Class INames
         List.Add(added)
         Book.Changed()
         Return added
-    End Function
-
-    Public Function GetEnumerator() As IEnumerator(Of IName) Implements IEnumerable(Of IName).GetEnumerator
-        Return List.GetEnumerator()
-    End Function
-
-    Private Function GetEnumerator1() As Collections.IEnumerator Implements Collections.IEnumerable.GetEnumerator
-        Return GetEnumerator()
     End Function
 End Class
 
