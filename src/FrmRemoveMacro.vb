@@ -52,23 +52,25 @@ Public Class FrmRemoveMacro
 
         Try
             File1 = TxtFilename.Text
-            ' Builds the external-link prefix for the source, e.g. "C:\du an\a.xls" gives "C:\du
-            ' an\[a.xls]". It is later removed from formulas in the copy so they point at the
-            ' copy's own sheets of the same name.
-            Dim Folder1 As String = File1.Substring(0, File1.LastIndexOf(IO.Path.DirectorySeparatorChar)) + IO.Path.DirectorySeparatorChar + "[" + File1.Substring(File1.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1) + "]"
             If System.IO.File.Exists(File1) = False Then
                 MsgBox("Têp: " + File1 + vbCrLf + "Không tồn tại, vui lòng chọn lại tệp excel khác", vbInformation, "Thông báo")
                 TxtFilename.Focus()
                 Exit Sub
             End If
+            ' Builds the external-link prefix for the source, e.g. "C:\du an\a.xls" gives "C:\du
+            ' an\[a.xls]". It is later removed from formulas in the copy so they point at the
+            ' copy's own sheets of the same name.
+            Dim Folder1 As String = File1.Substring(0, File1.LastIndexOf(IO.Path.DirectorySeparatorChar)) + IO.Path.DirectorySeparatorChar + "[" + File1.Substring(File1.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1) + "]"
             Me.Cursor = Cursors.WaitCursor
             Cmdremovemacro.Enabled = False
             cmdhuybo.Enabled = False
             CmdChonExcel.Enabled = False
             Dim dot As Integer = File1.LastIndexOf(".")
             ' For example "C:\du an\a.xls" becomes "C:\du an\a_Clean.xls". When the box is
-            ' unchecked, the source file itself is overwritten.
+            ' unchecked, the source file itself is overwritten. The copy is saved as an Excel 97-2003
+            ' file, so an .xlsx, .xlsm or .xlsb name takes ".xls" instead.
             If ChkDoiTenFile.Checked = True Then File2 = File1.Substring(0, dot) + "_Clean" + "." + File1.Substring(dot + 1) Else File2 = File1
+            If IO.Path.GetExtension(File2).ToLower.StartsWith(".xls") Then File2 = IO.Path.ChangeExtension(File2, ".xls")
 
             LblStatus.Text = "Opening.."
             LblStatus.Refresh()
@@ -142,7 +144,7 @@ Public Class FrmRemoveMacro
                 ' Column index 10 is K. Rows are zero-based, so @dong becomes i + 1, the sheet's
                 ' own row number. Every "KQ" in a matching formula is replaced, not only the
                 ' ";KQ;" argument.
-                For i As Integer = 0 To WshTL.UsedRange.RowCount - 1
+                For i As Integer = 0 To WshTL.UsedRange.Row + WshTL.UsedRange.RowCount - 1
                     If WshTL.Cells(i, 10).Value Is Nothing = False Then
                         If WshTL.Cells(i, 10).Formula Is Nothing = False Then
                             formu10 = WshTL.Cells(i, 10).Formula
@@ -168,7 +170,6 @@ Public Class FrmRemoveMacro
                     MsgBox(ex.Message)
                 End Try
             Next
-            MyWKB.WorkbookSet.ReleaseLock()
             'remove link excel
             For Each Wsh As IWorksheet In MyWKB1.Worksheets
                 LblStatus.Text = "Update formula.. " + Wsh.Name
@@ -211,17 +212,22 @@ Public Class FrmRemoveMacro
                 LblStatus.Refresh()
                 System.Diagnostics.Process.Start("explorer.exe", System.IO.Path.GetDirectoryName(File2))
             Catch ex As Exception
-                If ex.Message.Contains("") Then
-                    MsgBox("File: " + File1 + vbCrLf + "Dang ở bởi excel, vui lòng đóng lại trước rồi bấm nút Diệt Virus", vbExclamation, "Thông báo")
+                ' &H80070020 is the sharing violation of a target that another program holds open.
+                If ex.HResult = &H80070020 Then
+                    MsgBox("File: " + File2 + vbCrLf + "Dang ở bởi excel, vui lòng đóng lại trước rồi bấm nút Diệt Virus", vbExclamation, "Thông báo")
                     LblStatus.Text = "File đích đang mở"
                     LblStatus.Refresh()
                     Exit Sub
                 End If
-
+                MsgBox(ex.Message)
             End Try
         Catch ex As Exception
             MsgBox(ex.Message)
         Finally
+            If MyWKB IsNot Nothing Then
+                MyWKB.WorkbookSet.ReleaseLock()
+                MyWKB.Close()
+            End If
             If MyWKB1 IsNot Nothing Then
                 MyWKB1.WorkbookSet.ReleaseLock()
                 MyWKB1.Close()

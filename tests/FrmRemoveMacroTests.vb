@@ -107,10 +107,23 @@ Public Class FrmRemoveMacroTests
         Assert.Equal("Một triệu hai trăm ba mươi tư nghìn năm trăm sáu mươi bảy đồng", Factory.GetWorkbook(source, Fr).Worksheets("Data").Cells("B1").Formula)
         Assert.Single(Directory.GetFiles(Path.GetDirectoryName(source)))
 
-        ' A target that cannot be written.
+        ' A target that another program holds open.
         source = MakeSource()
-        Directory.CreateDirectory(Path.Combine(Path.GetDirectoryName(source), "du toan_Clean.dtc8"))
-        Assert.Equal("File đích đang mở", Clean(source))
+        Using held As New FileStream(Path.Combine(Path.GetDirectoryName(source), "du toan_Clean.dtc8"), FileMode.Create, FileAccess.Write, FileShare.None)
+            Assert.Equal("File đích đang mở", Clean(source))
+        End Using
+
+        ' An .xlsx source: the copy is an Excel 97-2003 file, so it is named .xls.
+        Dim folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
+        source = Path.Combine(folder, "a.xlsx")
+        Dim workbook As New NPOI.XSSF.UserModel.XSSFWorkbook()
+        workbook.CreateSheet("Data").CreateRow(0).CreateCell(0).SetCellValue(5)
+        Using stream As FileStream = File.Create(source)
+            workbook.Write(stream)
+        End Using
+        Assert.Equal("Đã diệt xong", Clean(source))
+        Assert.Equal("5", Factory.GetWorkbook(Path.Combine(folder, "a_Clean.xls"), Fr).Worksheets("Data").Cells("A1").Text)
+        Assert.Single(Directory.GetFiles(folder, "a_Clean.*"))
     End Sub
 
     <Fact>
