@@ -99,7 +99,6 @@ Public Class FrmRemoveMacro
                             If strFormulor <> "" Then
                                 If strFormulor.StartsWith("=") Then
                                     If strFormulor.Contains("=vnd(") Then
-                                        Dim result As String = foundCell.Text
                                         Dim MyStruc As New StrucVND With {
                                                 .SheetName = Wsh1.Name,
                                                 .Row = foundCell.Row,
